@@ -41,9 +41,17 @@ Module Stubs
     End Function
 
     ' Runs the program (beside the tests, not xunit's shadow copy) with -a as a child process; True when it ends by itself.
+    ' Under Mono the single-instance pipe now and then closes the child's X connection at its start, before any
+    ' request ("Could not open display"): such a start is made again.
     Function RunUnattended(program As String) As Boolean
-        Using child = Process.Start("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program) & """ -a")
-            Return child.WaitForExit(60000)
-        End Using
+        For attempt = 1 To 3
+            Dim start As New ProcessStartInfo("mono", """" & Path.Combine(AppDomain.CurrentDomain.BaseDirectory, program) & """ -a") With {.UseShellExecute = False, .RedirectStandardError = True}
+            Using child = Process.Start(start)
+                Dim errors = child.StandardError.ReadToEndAsync()
+                If Not child.WaitForExit(60000) Then Return False
+                If Not errors.Result.Contains("Could not open display") Then Return True
+            End Using
+        Next
+        Return False
     End Function
 End Module
