@@ -68,15 +68,19 @@ Public Class DaltaDexTests
 
     <Fact>
     Sub ReportsWhatStopsTheUpdate()
-        About("<tr><td>Safari</td><td>32.0.0.465</td></tr>")
-        Using form = Update()
-            Assert.Equal("Update-Prüfung zurzeit nicht möglich", form.Controls("txt_lbl").Text)
-        End Using
+        For Each html In {"<tr><td>Safari</td><td>32.0.0.465</td></tr>", "<tr><td>Internet Explorer ActiveX</td><td>32.0.0.465</td></tr>"}
+            About(html)
+            Using form = Update()
+                Assert.Equal("Update-Prüfung zurzeit nicht möglich", form.Controls("txt_lbl").Text)
+            End Using
+        Next
         About(Rows)
-        Distribution("https://fpdownload.macromedia.com.example.net/install_flash_player_32_active_x.msi")
-        Using form = Update()
-            Assert.Equal("Update-Prüfung zurzeit nicht möglich", form.Controls("txt_lbl").Text)
-        End Using
+        For Each activeX In {"https://fpdownload.macromedia.com.example.net/install_flash_player_32_active_x.msi", Msi & "plugin.msi"}
+            Distribution(activeX)
+            Using form = Update()
+                Assert.Equal("Update-Prüfung zurzeit nicht möglich", form.Controls("txt_lbl").Text)
+            End Using
+        Next
         Dim proxy = Net.WebRequest.DefaultWebProxy
         Net.WebRequest.DefaultWebProxy = New Net.WebProxy("127.0.0.1", 9) ' nothing answers there
         Try
@@ -86,7 +90,7 @@ Public Class DaltaDexTests
         Finally
             Net.WebRequest.DefaultWebProxy = proxy
         End Try
-        Assert.Equal({AboutServed, AboutServed, DistributionServed}, Log())
+        Assert.Equal({AboutServed, AboutServed, AboutServed, DistributionServed, AboutServed, DistributionServed}, Log())
     End Sub
 
     <Fact>

@@ -54,7 +54,7 @@ Public Class Form1
         Dim latestIE As String = "0"
         Dim latestFF As String = "0"
 
-        If iestring = 0 And ffstring = 0 Then
+        If iestring = 0 Or ffstring = 0 Then
             txt_lbl.Text = "Update-Prüfung zurzeit nicht möglich"
             System.Windows.Forms.Application.DoEvents()
             Call Endaction()
@@ -159,6 +159,12 @@ Public Class Form1
         Dim Tagstringstart1 As Integer = InStrRev(HTMLdocFlash2, "https://fpdownload.macromedia.com", TagStringEnd1)
         Dim Tagstringstart2 As Integer = InStrRev(HTMLdocFlash2, "https://fpdownload.macromedia.com", TagStringEnd2)
 
+        If Tagstringstart1 = 0 Or Tagstringstart2 = 0 Then
+            txt_lbl.Text = "Update-Prüfung zurzeit nicht möglich"
+            System.Windows.Forms.Application.DoEvents()
+            Call Endaction()
+            Exit Sub
+        End If
 
         Dim VarFileurlie As String = Mid(HTMLdocFlash2, Tagstringstart1, TagStringEnd1 - Tagstringstart1)
         Dim VarFileurlff As String = Mid(HTMLdocFlash2, Tagstringstart2, TagStringEnd2 - Tagstringstart2)
@@ -253,6 +259,10 @@ Public Class Form1
             installproc2.WaitForExit()
             pgb_bar1.Value = 100
         End If
+        '0 = installiert, 3010 = installiert, Neustart erforderlich
+        Dim failed As Boolean = (Taskid <> 1 AndAlso installproc.ExitCode <> 0 AndAlso installproc.ExitCode <> 3010) Or (Taskid <> 2 AndAlso installproc2.ExitCode <> 0 AndAlso installproc2.ExitCode <> 3010)
+        installproc.Dispose()
+        installproc2.Dispose()
         Dim WinDir As String = System.Environment.GetFolderPath(Environment.SpecialFolder.Windows)
         Dim MacroDir As String
         If Directory.Exists(WinDir & "\SysWOW64\Macromed\Flash") Then
@@ -271,7 +281,7 @@ Public Class Form1
             End If
         End If
 
-        txt_lbl.Text = "Installation abgeschlossen"
+        txt_lbl.Text = If(failed, "Installation fehlgeschlagen", "Installation abgeschlossen")
         btn_Update.Enabled = True
         Call cleanup()
         Call Endaction()
