@@ -2,11 +2,12 @@ Public Class SyroFenTests
     Const Key As String = "HKEY_LOCAL_MACHINE\Software\lanverixJavaUpdate"
     Const PageServed As String = "GET https://www.java.com/de/download/manual.jsp 200"
     Const Uninstall As String = "wmic.exe product where name like 'Java%' and packagename like 'jre%' and not name like '%64-bit%' and not name like '% Development %' and not name like '% SDK %' call uninstall /nointeractive"
+    Const Offline As String = "<a title=""Download der Java-Software für Windows Offline"" href=""https://javadl.sun.com/webapps/download/AutoDL?BundleId=245479"">"
     ReadOnly Installer As String = Path.GetTempPath() & "JavaSetup.exe"
 
     Public Sub New()
         Registry.LocalMachine.DeleteSubKeyTree("Software\lanverixJavaUpdate", False)
-        Manual("<a title=""Download der Java-Software für Windows Offline"" href=""https://javadl.sun.com/webapps/download/AutoDL?BundleId=245479"">")
+        Manual(Offline)
         ClearLog()
     End Sub
 
@@ -50,12 +51,25 @@ Public Class SyroFenTests
         Using form = Update()
             Assert.Equal("Update-Prüfung zurzeit nicht möglich", form.Controls("txt_lbl").Text)
         End Using
+        Manual("<h2>Download der Java-Software für Windows Offline</h2>")
+        Using form = Update()
+            Assert.Equal("Update-Prüfung zurzeit nicht möglich", form.Controls("txt_lbl").Text)
+        End Using
         Manual("Download der Java-Software für Windows Offline <a href=""https://javadl.sun.com/webapps/download/AutoDL?BundleId=1"">")
         Using form = Update()
             Assert.Equal("Keine Internet-Verbindung verfügbar", form.Controls("txt_lbl").Text)
             Assert.Equal(0, CType(form.Controls("pgb_bar1"), ProgressBar).Value)
         End Using
         Assert.DoesNotContain(Log(), Function(line) Not line.StartsWith("GET"))
+        Manual(Offline)
+        Environment.SetEnvironmentVariable("STUB_JAVASETUP_EXIT", "1603")
+        Try
+            Using form = Update()
+                Assert.Equal("Installation fehlgeschlagen", form.Controls("txt_lbl").Text)
+            End Using
+        Finally
+            Environment.SetEnvironmentVariable("STUB_JAVASETUP_EXIT", Nothing)
+        End Try
         Assert.Null(Registry.GetValue(Key, "BundleID", Nothing))
     End Sub
 

@@ -57,7 +57,13 @@ Public Class Form1
         End If
 
         Pos1 = InStr(Pos3, htmlstring, "BundleId=")
-        Pos2 = InStr(Pos1, htmlstring, """")
+        If Pos1 <> 0 Then Pos2 = InStr(Pos1, htmlstring, """")
+        If Pos2 = 0 Then
+            txt_lbl.Text = "Update-Prüfung zurzeit nicht möglich"
+            System.Windows.Forms.Application.DoEvents()
+            Me.Endaction()
+            Return
+        End If
 
         BundleID = Mid(htmlstring, Pos1 + 9, Pos2 - Pos1 - 9)
 
@@ -107,13 +113,22 @@ Public Class Form1
         wmicprocess.StartInfo.WindowStyle = ProcessWindowStyle.Hidden
         wmicprocess.Start()
         wmicprocess.WaitForExit()
+        wmicprocess.Dispose()
 
         Dim installprocess As New Process()
         installprocess.StartInfo.Arguments = "/s"
         installprocess.StartInfo.FileName = temp
         installprocess.Start()
         installprocess.WaitForExit()
+        Dim failed As Boolean = installprocess.ExitCode <> 0
+        installprocess.Dispose()
         pgb_bar1.Value = 0
+        If failed Then
+            txt_lbl.Text = "Installation fehlgeschlagen"
+            System.Windows.Forms.Application.DoEvents()
+            Me.Endaction()
+            Return
+        End If
         txt_lbl.Text = "Installation abgeschlossen"
         btn_Update.Enabled = True
         Try
