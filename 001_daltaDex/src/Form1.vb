@@ -3,7 +3,7 @@ Imports System.Net
 
 Public Class Form1
     Dim aboutPath As New String(Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "lanverixFlashUpdate\\Flashabout.html"))
-    Dim path2 As New String(Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "lanverixFlashUpdate\\FlashDL.html"))
+    Dim distributionPath As New String(Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "lanverixFlashUpdate\\FlashDL.html"))
     Dim tempie As String = System.IO.Path.GetTempPath & "FlashIE.msi"
     Dim tempff As String = System.IO.Path.GetTempPath & "FlashFF.msi"
     Dim CommandLineArgs As ObjectModel.ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
@@ -51,8 +51,6 @@ Public Class Form1
 
         iestring = InStr(HTMLdocFlash, "Internet Explorer ActiveX")
         ffstring = InStr(HTMLdocFlash, "Firefox, Mozilla - NPAPI")
-        Dim latestIE As String = "0"
-        Dim latestFF As String = "0"
 
         If iestring = 0 Or ffstring = 0 Then
             txt_lbl.Text = "Update-Prüfung zurzeit nicht möglich"
@@ -69,20 +67,19 @@ Public Class Form1
         Dim TagStringStartFF As Integer = InStr(ffstring, HTMLdocFlash, "<td>")
         Dim TagStringEndFF As Integer = InStr(TagStringStartFF, HTMLdocFlash, "</td>")
 
-        Dim latestFF1 = Mid(HTMLdocFlash, TagStringStartIE + 4, TagStringEndIE - TagStringStartIE - 4)
-        Dim latestIE1 = Mid(HTMLdocFlash, TagStringStartFF + 4, TagStringEndFF - TagStringStartFF - 4)
+        Dim latestIE = Mid(HTMLdocFlash, TagStringStartIE + 4, TagStringEndIE - TagStringStartIE - 4)
+        Dim latestFF = Mid(HTMLdocFlash, TagStringStartFF + 4, TagStringEndFF - TagStringStartFF - 4)
 
 
         Dim url2 As New Uri("https://www.adobe.com/de/products/flashplayer/distribution3.html")
         Dim client As New WebClient
-        Dim fi2 As New FileInfo(path2)
 
         'Check clientseitigen Flash-Version
         Try
             Dim clientflashIE As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Macromedia\FlashPlayerActiveX", "Version", Nothing)
             Dim clientflashFF As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\SOFTWARE\Macromedia\FlashPlayerPlugin", "Version", Nothing)
             If Not clientflashIE Is Nothing And Not clientflashFF Is Nothing Then
-                If latestFF1 = clientflashIE And latestIE1 = clientflashFF Then 'IE und FF gleich
+                If latestIE = clientflashIE And latestFF = clientflashFF Then 'IE und FF gleich
                     If InStr(Winver, "6.2.") <> 0 Then
                         txt_lblo.Text = "Die aktuellste Flash-Version für Firefox ist bereits "
                         txt_lblm.Text = "installiert.  Flash für Internet Explorer wird von "
@@ -97,9 +94,9 @@ Public Class Form1
                         Call Endaction()
                         Exit Sub
                     End If
-                ElseIf latestFF1 = clientflashIE And latestIE1 <> clientflashFF Then 'nur FF zu aktualisieren
+                ElseIf latestIE = clientflashIE And latestFF <> clientflashFF Then 'nur FF zu aktualisieren
                     CurrentTask = 1
-                ElseIf latestIE1 = clientflashFF And latestFF1 <> clientflashIE Then 'nur IE zu aktualisieren
+                ElseIf latestFF = clientflashFF And latestIE <> clientflashIE Then 'nur IE zu aktualisieren
                     CurrentTask = 2
                     If InStr(Winver, "6.2.") <> 0 Then
                         txt_lblo.Text = "Die aktuellste Flash-Version für Firefox ist bereits "
@@ -127,7 +124,7 @@ Public Class Form1
 
         AddHandler client.DownloadFileCompleted, AddressOf webclient_DownloadDataCompleted2
         Try
-            client.DownloadFileAsync(url2, path2)
+            client.DownloadFileAsync(url2, distributionPath)
         Catch
             txt_lbl.Text = "Keine Internet-Verbindung verfügbar"
             System.Windows.Forms.Application.DoEvents()
@@ -151,7 +148,7 @@ Public Class Form1
             Exit Sub
         End If
         'HTML-Datei lesen, URL raussammeln, Download starten 
-        Dim HTMLdocFlash2 As String = File.ReadAllText(path2)
+        Dim HTMLdocFlash2 As String = File.ReadAllText(distributionPath)
 
         Dim TagStringEnd1 As Integer = InStr(HTMLdocFlash2, "active_x.msi") + 12
         Dim TagStringEnd2 As Integer = InStr(HTMLdocFlash2, "plugin.msi") + 10
@@ -180,8 +177,6 @@ Public Class Form1
         End If
 
         Dim client As New WebClient
-        Dim fiie As New FileInfo(tempie)
-        Dim fiff As New FileInfo(tempff)
         If CurrentTask = 1 Then 'Start FF-Download
             Try
                 client.DownloadFileAsync(fileurlff, tempff)
@@ -368,7 +363,7 @@ Public Class Form1
 
         End Try
         Try
-            File.Delete(path2)
+            File.Delete(distributionPath)
         Catch ex As Exception
         End Try
     End Function
