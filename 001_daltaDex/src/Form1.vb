@@ -2,8 +2,8 @@ Imports System.IO
 Imports System.Net
 
 Public Class Form1
-    Dim aboutPath As New String(Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "lanverixFlashUpdate\\Flashabout.html"))
-    Dim distributionPath As New String(Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "lanverixFlashUpdate\\FlashDL.html"))
+    Dim aboutPath As String = Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "lanverixFlashUpdate\Flashabout.html")
+    Dim distributionPath As String = Path.Combine(System.Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "lanverixFlashUpdate\FlashDL.html")
     Dim tempie As String = System.IO.Path.GetTempPath & "FlashIE.msi"
     Dim tempff As String = System.IO.Path.GetTempPath & "FlashFF.msi"
     Dim CommandLineArgs As ObjectModel.ReadOnlyCollection(Of String) = My.Application.CommandLineArgs

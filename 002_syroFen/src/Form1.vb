@@ -5,7 +5,7 @@ Imports Microsoft.Win32
 
 Public Class Form1
 
-    Dim htmlPath As New String(Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "lanverixJavaUpdate\\java.html"))
+    Dim htmlPath As String = Path.Combine(Environment.GetFolderPath(Environment.SpecialFolder.ApplicationData), "lanverixJavaUpdate\java.html")
     Dim temp As String = Path.GetTempPath & "JavaSetup.exe"
     Dim CommandLineArgs As ObjectModel.ReadOnlyCollection(Of String) = My.Application.CommandLineArgs
     Dim BundleID As String
@@ -68,7 +68,7 @@ Public Class Form1
         BundleID = Mid(htmlstring, Pos1 + 9, Pos2 - Pos1 - 9)
 
         Try
-            Dim read As String = CType(My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\lanverixJavaUpdate", "BundleID", Nothing), String)
+            Dim read As String = My.Computer.Registry.GetValue("HKEY_LOCAL_MACHINE\Software\lanverixJavaUpdate", "BundleID", Nothing)
             If read Is Nothing Then
                 My.Computer.Registry.LocalMachine.CreateSubKey("Software\lanverixJavaUpdate")
             Else
